@@ -311,7 +311,7 @@ Partial Public Class ucPanelDesigner
         Dim fontStat As New Drawing.Font("Arial", SchriftGroesse(BaseStatusSize, p.FontScaleStatus), FontStyle.Bold)
 
         Select Case pa.Art
-            Case PanelArt.Melder, PanelArt.Norm
+            Case PanelArt.Melder, PanelArt.Fahrzeug
                 Dim lblName As New Label With {
                     .Dock = DockStyle.Fill, .Font = fontName, .Text = pa.Beschriftung,
                     .BackColor = pa.FeldBack, .ForeColor = pa.FeldFore,

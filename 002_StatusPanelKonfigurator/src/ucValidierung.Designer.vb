@@ -1,0 +1,6 @@
+Partial Class ucValidierung
+    Inherits UserControl
+
+    Private lvBefunde As ListView
+
+End Class
