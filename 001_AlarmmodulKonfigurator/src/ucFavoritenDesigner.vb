@@ -129,6 +129,8 @@ Partial Public Class ucFavoritenDesigner
         ' TabControl keeps its own default selection.
         Dim merkeNummer As String = AktuelleTabNummer()
         tcTabs.SuspendLayout()
+        ' Focus leaves the cell first: Mono fails when Clear removes the focused control.
+        tcTabs.Focus()
         tcTabs.TabPages.Clear()
         For Each tab As CoTab In _model.Tabs
             Dim tabBack As Color = HtmlColor.Effective(tab.BackColor, SystemColors.Control)

@@ -33,6 +33,8 @@ Public Class OberflaechenTests
                 Assert.Equal(2, seiten.Count)
                 Assert.Contains(Alle(Of Button)(seiten(0)), Function(b) b.Text = "Brand")
 
+                ' Rebuilding while a cell has the focus, as after its dialog closes.
+                Alle(Of Button)(seiten(0))(0).Focus()
                 Assert.True(f.Speichern())
                 For Each datei In {CsvIO.FILE_PRIO, CsvIO.FILE_TEXTE, CsvIO.FILE_TABS, CsvIO.FILE_SZENARIEN, CsvIO.FILE_FAVORITEN}
                     Assert.True(File.Exists(Path.Combine(ordner, datei & ".bak")), datei)
