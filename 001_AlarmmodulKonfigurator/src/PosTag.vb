@@ -1,6 +1,6 @@
 ''' <summary>
-''' Position einer Rasterzelle im Favoriten-Designer (Tab-Nummer, Zeile, Spalte,
-''' beide 1-basiert). Haengt als Tag an jedem Zellen-Button und dient beim
+''' Position einer Rasterzelle im Favoriten-Designer (Tab-Nummer, Zeile und Spalte,
+''' diese 1-basiert). Haengt als Tag an jedem Zellen-Button und dient beim
 ''' Drag &amp; Drop als Nutzlast.
 ''' </summary>
 Public Class PosTag

@@ -1,6 +1,6 @@
 ''' <summary>
-''' Position einer Rasterzelle im Panel-Designer (Tab-Nummer, Zeile, Spalte,
-''' beide 1-basiert). Haengt als Tag an jedem Zellen-Control und dient beim
+''' Position einer Rasterzelle im Panel-Designer (Tab-Nummer, Zeile und Spalte,
+''' diese 1-basiert). Haengt als Tag an jedem Zellen-Control und dient beim
 ''' Drag &amp; Drop als Nutzlast.
 ''' </summary>
 Public Class ZellPos
