@@ -374,8 +374,10 @@ Partial Public Class ucPanelDesigner
 
         If fehlerhaft Then
             ' Drop the fixed border so only the 3-pixel red frame shows. The inset of 1 and the
-            ' size minus 3 keep the pen's width inside the body.
+            ' size minus 3 keep the pen's width inside the body, and the padding of 3 keeps the
+            ' docked children off the frame.
             body.BorderStyle = BorderStyle.None
+            body.Padding = New Padding(3)
             AddHandler body.Paint,
                 Sub(s, e)
                     Using pen As New Pen(Color.Red, 3)

@@ -12,9 +12,26 @@ Public Class OberflaechenTests
             Select(Function(r) CStr(r.Cells(spalte).Value)).ToArray()
     End Function
 
+    ' Reads the pixels from the screen: under Mono, DrawToBitmap paints no child controls.
+    Private Shared Function RotePixel(c As Control) As Integer
+        Application.DoEvents()
+        Using bild As New Bitmap(c.Width, c.Height), g = Graphics.FromImage(bild)
+            g.CopyFromScreen(c.PointToScreen(Point.Empty), Point.Empty, c.Size)
+            Return Enumerable.Range(0, c.Width).Count(Function(x) bild.GetPixel(x, c.Height \ 2).ToArgb() = Color.Red.ToArgb())
+        End Using
+    End Function
+
     <Fact>
     Sub Designer_zeichnet_Fahrzeug_mit_Statusfeld_und_Tab_0_als_Schnellauswahl()
-        Using d = Geladen(Of ucPanelDesigner)(CsvIO.Load(KonfigOrdner()))
+        Dim m = CsvIO.Load(KonfigOrdner())
+        ' Tab "1" has 4 columns: "B" spans into the lower cell of "A", "C" past the border.
+        m.Panels.Add(New SpPanel With {.Tab = "1", .Zeile = 1, .Spalte = 3, .Text = "A", .Optionen = "Z2"})
+        m.Panels.Add(New SpPanel With {.Tab = "1", .Zeile = 2, .Spalte = 2, .Text = "B", .Optionen = "S2"})
+        m.Panels.Add(New SpPanel With {.Tab = "1", .Zeile = 3, .Spalte = 4, .Text = "C", .Optionen = "S2"})
+        Using f As New Form With {.Size = New Size(800, 600)}, d = Geladen(Of ucPanelDesigner)(m)
+            d.Dock = DockStyle.Fill
+            f.Controls.Add(d)
+            f.Show()
             Dim tcTabs = Alle(Of TabControl)(d).Single()
             Assert.Equal({"Wache [1]", "Rest [R-1]"}, tcTabs.TabPages.Cast(Of TabPage).Select(Function(p) p.Text))
 
@@ -25,6 +42,9 @@ Public Class OberflaechenTests
             Assert.Equal("3", status.Text)
             Assert.Equal(Color.Yellow.ToArgb(), status.BackColor.ToArgb())
             Assert.Contains(fahrzeug.Controls.Cast(Of Label), Function(l) l.Text = "HLF 1")
+            Assert.Equal(0, RotePixel(fahrzeug))
+            Assert.NotEqual(0, RotePixel(raster.GetControlFromPosition(1, 1)))
+            Assert.NotEqual(0, RotePixel(raster.GetControlFromPosition(3, 2)))
 
             Dim split = Alle(Of SplitContainer)(d).Single()
             Assert.False(split.Panel2Collapsed)
