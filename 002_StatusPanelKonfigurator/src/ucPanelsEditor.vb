@@ -28,13 +28,19 @@ Public Class ucPanelsEditor
         p.Zeile = CInt(Val(werte(3)))
         p.Spalte = CInt(Val(werte(4)))
         p.Link = werte(5).Trim()
-        p.FontScaleText = CInt(Val(werte(6)))
-        p.FontScaleStatus = CInt(Val(werte(7)))
+        p.FontScaleText = Schriftgroesse(werte(6))
+        p.FontScaleStatus = Schriftgroesse(werte(7))
         p.ForeColor = HtmlColor.Parse(werte(8))
         p.BackColor = HtmlColor.Parse(werte(9))
         p.Optionen = werte(10).Trim()
         p.ZusatzIssis = werte(11).Split({" "c}, StringSplitOptions.RemoveEmptyEntries).ToList()
         Return True
+    End Function
+
+    ' The same bounds as CsvIO.LoadPanels: below 10, an empty cell too, means 100; above 800 is capped.
+    Private Shared Function Schriftgroesse(wert As String) As Integer
+        Dim v = CInt(Val(wert))
+        Return If(v < 10, 100, Math.Min(800, v))
     End Function
 
 End Class

@@ -107,12 +107,14 @@ Public Class OberflaechenTests
             grid.Rows(3).Cells(3).Value = "2"
             grid.Rows(3).Cells(4).Value = "5"
             grid.Rows.RemoveAt(2)
+            grid.Rows.Add("2001", "Neu", "1", "3", "3", "", "", "", "", "", "", "")
 
             e.ApplyToModel()
 
             Assert.Same(verloren, m.PanelAt("R-1", 2, 5))
+            Assert.Equal({100, 100}, {m.PanelAt("1", 3, 3).FontScaleText, m.PanelAt("1", 3, 3).FontScaleStatus})
             Assert.Equal("Frei" & vbCrLf & "Text", verloren.Text)
-            Assert.Equal(4, m.Panels.Count)
+            Assert.Equal(5, m.Panels.Count)
             Assert.Null(m.PanelAt("1", 3, 1))
             Assert.Equal({"1003", "12"}, m.PanelAt("0", 1, 1).ZusatzIssis)
         End Using
