@@ -267,8 +267,13 @@ Public Module CsvIO
         IO.File.WriteAllText(path, sb.ToString(), Enc)
     End Sub
 
+    Private Function CsvZeile(ParamArray felder As String()) As String
+        ' A ";" inside a value would split it into two columns, so it is stored as ",".
+        Return String.Join(";", felder.Select(Function(f) f.Replace(";", ",")))
+    End Function
+
     Private Sub SaveTabs(m As KonfigModell, path As String)
-        WriteAll(path, HEADER_TABS, m.Tabs.Select(Function(t) String.Join(";", t.Nummer, t.Spalten.ToString(), t.Zeilen.ToString(), t.Name, HtmlColor.ToHex(t.BackColor))))
+        WriteAll(path, HEADER_TABS, m.Tabs.Select(Function(t) CsvZeile(t.Nummer, t.Spalten.ToString(), t.Zeilen.ToString(), t.Name, HtmlColor.ToHex(t.BackColor))))
     End Sub
 
     Private Sub SavePanels(m As KonfigModell, path As String)
@@ -294,7 +299,7 @@ Public Module CsvIO
         Dim ess = If(p.FontScaleStatus = 100, "", p.FontScaleStatus.ToString())
 
         Dim sb As New StringBuilder()
-        sb.Append(String.Join(";", p.ISSI, txt, p.Tab, p.Zeile.ToString(), p.Spalte.ToString(), p.Link, es, ess, HtmlColor.ToHex(p.ForeColor), HtmlColor.ToHex(p.BackColor), p.Optionen))
+        sb.Append(CsvZeile(p.ISSI, txt, p.Tab, p.Zeile.ToString(), p.Spalte.ToString(), p.Link, es, ess, HtmlColor.ToHex(p.ForeColor), HtmlColor.ToHex(p.BackColor), p.Optionen))
         ' A panel without extra ISSIs still ends with ";", like the header. With extras the line
         ' has no trailing separator.
         If p.ZusatzIssis.Count = 0 Then
@@ -308,7 +313,7 @@ Public Module CsvIO
     End Function
 
     Private Sub SaveStatusTexte(m As KonfigModell, path As String)
-        WriteAll(path, HEADER_STATUSTEXTE, m.StatusTexte.Select(Function(s) String.Join(";", s.Hex, If(s.Permanent, "1", "0"), s.Klartext, s.FmsKuerzel, s.Antworttext, s.AntwortPID, HtmlColor.ToHex(s.BackColor), HtmlColor.ToHex(s.ForeColor), s.SdsText, s.LipAbfrage, s.AudioDatei)))
+        WriteAll(path, HEADER_STATUSTEXTE, m.StatusTexte.Select(Function(s) CsvZeile(s.Hex, If(s.Permanent, "1", "0"), s.Klartext, s.FmsKuerzel, s.Antworttext, s.AntwortPID, HtmlColor.ToHex(s.BackColor), HtmlColor.ToHex(s.ForeColor), s.SdsText, s.LipAbfrage, s.AudioDatei)))
     End Sub
 
     Public Function TetracontrolLaeuft() As Boolean

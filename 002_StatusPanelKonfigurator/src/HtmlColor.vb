@@ -23,8 +23,8 @@ Public Module HtmlColor
     Public Function ToHex(value As Color?) As String
         If Not value.HasValue Then Return ""
         Dim c = value.Value
-        ' Alpha is dropped, so "#80336699" comes back as "#336699" and parses as opaque.
-        Return "#" & c.R.ToString("X2") & c.G.ToString("X2") & c.B.ToString("X2")
+        ' Opaque colours are written as #RRGGBB; any other alpha is kept, so "#80336699" stays.
+        Return "#" & If(c.A = 255, "", c.A.ToString("X2")) & c.R.ToString("X2") & c.G.ToString("X2") & c.B.ToString("X2")
     End Function
 
     Public Function Effective(value As Color?, fallback As Color) As Color

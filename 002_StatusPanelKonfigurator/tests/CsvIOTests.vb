@@ -33,6 +33,8 @@ Public Class CsvIOTests
         Dim ordner = KonfigOrdner()
         Dim m = CsvIO.Load(ordner)
         m.Panels(3).Text = "A" & vbCrLf & "B;C"
+        m.StatusTexte(0).Antworttext = "Ja;Nein"
+        m.StatusTexte(0).BackColor = Color.FromArgb(&H80, 255, 255, 0)
 
         CsvIO.Save(m)
 
@@ -53,6 +55,9 @@ Public Class CsvIOTests
         Assert.Equal("A" & vbCrLf & "B,C", neu.PanelAt("1", 1, 4).Text)
         Assert.Equal({"1003", "12"}, neu.PanelAt("0", 1, 1).ZusatzIssis)
         Assert.True(neu.StatusTextByHex("800A").Permanent)
+        ' A ";" in a status text shifts no column, and a translucent colour keeps its alpha.
+        Dim anfahrt = neu.StatusTextByHex("8005")
+        Assert.Equal({"Ja,Nein", "#80FFFF00", "#000000"}, {anfahrt.Antworttext, HtmlColor.ToHex(anfahrt.BackColor), HtmlColor.ToHex(anfahrt.ForeColor)})
         Assert.Equal(3, neu.Tabs.Count)
     End Sub
 
