@@ -146,9 +146,9 @@ Public Class dlgPanelBearbeiten
         btnLoeschen.Enabled = Not istNeu
         Add(btnLoeschen)
 
-        ' Because DialogResult is OK, the form closes after OnOk returns unless OnOk resets
-        ' DialogResult to None.
-        Dim btnOk As New Button() With {.Left = 330, .Top = y, .Width = 100, .Text = "OK", .DialogResult = DialogResult.OK}
+        ' OnOk sets DialogResult to OK only for valid input. A DialogResult on the button would
+        ' close the form under Mono even when OnOk resets it to None.
+        Dim btnOk As New Button() With {.Left = 330, .Top = y, .Width = 100, .Text = "OK"}
         AddHandler btnOk.Click, AddressOf OnOk
         Add(btnOk)
         Dim btnCancel As New Button() With {.Left = 436, .Top = y, .Width = 100, .Text = "Abbrechen", .DialogResult = DialogResult.Cancel}
@@ -279,9 +279,9 @@ Public Class dlgPanelBearbeiten
     End Sub
 
     Private Sub OnOk(sender As Object, e As EventArgs)
-        If txtText.Text.Contains(";") Then
-            MessageBox.Show("Der Text darf kein ';' enthalten - das würde die CSV-Struktur zerstören.", "Ungültiger Text", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
-            ' Resetting DialogResult keeps the dialog open, so the input can be corrected.
+        If txtText.Text.Contains(";") OrElse txtIssi.Text.Contains(";") OrElse cmbLink.Text.Contains(";") Then
+            MessageBox.Show("ISSI, Text und Link dürfen kein ';' enthalten - das würde die CSV-Struktur zerstören.", "Ungültiger Text", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+            ' DialogResult stays None, which keeps the dialog open, so the input can be corrected.
             Me.DialogResult = DialogResult.None
             Return
         End If
@@ -303,6 +303,7 @@ Public Class dlgPanelBearbeiten
         For Each z As Object In lstZusatz.Items
             _panel.ZusatzIssis.Add(CStr(z))
         Next
+        Me.DialogResult = DialogResult.OK
     End Sub
 
 End Class
