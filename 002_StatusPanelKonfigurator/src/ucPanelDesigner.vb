@@ -155,7 +155,11 @@ Partial Public Class ucPanelDesigner
         Dim aktuell As String = AktuelleTabNummer()
 
         tcTabs.SuspendLayout()
+        ' Clear only removes the pages; disposing them frees their handles and the grid on the
+        ' selected one.
+        Dim alteSeiten As TabPage() = tcTabs.TabPages.Cast(Of TabPage)().ToArray()
         tcTabs.TabPages.Clear()
+        For Each seite As TabPage In alteSeiten : seite.Dispose() : Next
         For Each t As SpTab In _model.Tabs
             ' Tab "0" never gets a page of its own. It is rendered in splMain.Panel2 by
             ' RenderSchnellauswahl.
@@ -309,6 +313,9 @@ Partial Public Class ucPanelDesigner
 
         Dim fontName As New Drawing.Font("Arial", SchriftGroesse(BaseNameSize, p.FontScaleText), FontStyle.Bold)
         Dim fontStat As New Drawing.Font("Arial", SchriftGroesse(BaseStatusSize, p.FontScaleStatus), FontStyle.Bold)
+        ' A label does not dispose its font, so the fonts go with the body.
+        AddHandler body.Disposed, Sub() fontName.Dispose()
+        AddHandler body.Disposed, Sub() fontStat.Dispose()
 
         Select Case pa.Art
             Case PanelArt.Melder, PanelArt.Fahrzeug
@@ -343,6 +350,8 @@ Partial Public Class ucPanelDesigner
             Case PanelArt.Sirene
                 Dim sf As New Drawing.Font("Arial", SchriftGroesse(BaseSirenName, p.FontScaleText), FontStyle.Bold)
                 Dim ss As New Drawing.Font("Arial", SchriftGroesse(BaseSirenStatus, p.FontScaleStatus), FontStyle.Regular)
+                AddHandler body.Disposed, Sub() sf.Dispose()
+                AddHandler body.Disposed, Sub() ss.Dispose()
                 Dim mitte As New Panel With {.Dock = DockStyle.Fill, .BackColor = pa.FeldBack}
                 Dim lblSt As New Label With {
                     .Dock = DockStyle.Bottom, .Height = 18, .Font = ss, .Text = pa.SirenenStatus,
@@ -488,6 +497,8 @@ Partial Public Class ucPanelDesigner
         ' Both grids are rebuilt because the edited panel may belong to the quick-selection tab.
         RenderAktuelleSeite()
         RenderSchnellauswahl()
+        ' The side panel counts the tab's panels.
+        LadeTabEigenschaften()
     End Sub
 
     ' Drag & Drop = Panels innerhalb eines Tabs verschieben/tauschen.
@@ -580,7 +591,9 @@ Partial Public Class ucPanelDesigner
         ' HtmlColor.Effective). Unchecking stores Nothing again.
         chkTabBack.Checked = t.BackColor.HasValue
         btnTabBack.Enabled = chkTabBack.Checked
-        If t.BackColor.HasValue Then btnTabBack.BackColor = t.BackColor.Value
+        ' A tab without its own colour sets the button back to the default, so no other tab's
+        ' colour is kept.
+        btnTabBack.BackColor = HtmlColor.Effective(t.BackColor, SystemColors.Control)
         Dim anz As Integer = _model.PanelsOfTab(t.Nummer).Count
         lblInfo.Text = String.Format("{0} Panels in diesem Tab.", anz) &
             vbCrLf & vbCrLf &
