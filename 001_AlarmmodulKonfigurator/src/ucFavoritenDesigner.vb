@@ -131,7 +131,10 @@ Partial Public Class ucFavoritenDesigner
         tcTabs.SuspendLayout()
         ' Focus leaves the cell first: Mono fails when Clear removes the focused control.
         tcTabs.Focus()
+        ' Clear only removes the pages; disposing them frees their grids and buttons.
+        Dim alteSeiten As TabPage() = tcTabs.TabPages.Cast(Of TabPage)().ToArray()
         tcTabs.TabPages.Clear()
+        For Each seite As TabPage In alteSeiten : seite.Dispose() : Next
         For Each tab As CoTab In _model.Tabs
             Dim tabBack As Color = HtmlColor.Effective(tab.BackColor, SystemColors.Control)
             Dim page As New TabPage With {
@@ -353,7 +356,9 @@ Partial Public Class ucFavoritenDesigner
         numZeilen.Value = ClampDec(t.Zeilen, 1, 10)
         chkTabBack.Checked = t.BackColor.HasValue
         btnTabBack.Enabled = chkTabBack.Checked
-        If t.BackColor.HasValue Then btnTabBack.BackColor = t.BackColor.Value
+        ' A tab without its own colour sets the button back to the default, so no other tab's
+        ' colour is kept.
+        btnTabBack.BackColor = HtmlColor.Effective(t.BackColor, SystemColors.Control)
     End Sub
 
     Private Sub TabEigenschaftenUebernehmen(sender As Object, e As EventArgs)

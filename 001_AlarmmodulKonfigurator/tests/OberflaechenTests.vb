@@ -17,6 +17,11 @@ Public Class OberflaechenTests
             Assert.Equal(Color.Navy.ToArgb(), brand.ForeColor.ToArgb())
             Assert.Equal("Wechsel", raster.GetControlFromPosition(2, 1).Text)
             Assert.Equal("", raster.GetControlFromPosition(1, 0).Text)
+
+            ' A rebuild disposes the old pages with their grids.
+            Dim alteSeite = seiten(0)
+            d.RefreshFromModel()
+            Assert.True(alteSeite.IsDisposed)
         End Using
     End Sub
 
