@@ -227,10 +227,10 @@ Public Class KonfigModell
             Dim parts = token.Split("&"c)
             basis = parts(0)
             extra = parts(1)
-            If Not extra.All(AddressOf Char.IsDigit) Then Return False
+            If extra = "" OrElse Not extra.All(AddressOf Char.IsDigit) Then Return False
         End If
-        ' Without a separator the whole token must be digits.
-        Return basis.All(AddressOf Char.IsDigit)
+        ' Without a separator the whole token must be digits; an empty basis is refused.
+        Return basis <> "" AndAlso basis.All(AddressOf Char.IsDigit)
     End Function
 
 End Class
