@@ -291,9 +291,9 @@ Public Module CsvIO
 
     Private Function PanelZeile(p As SpPanel) As String
         Dim t = If(p.Text, "")
-        ' A ";" would split the field, so it is stored as ",". Line breaks are stored as a literal
-        ' \n, which loading turns back into CrLf.
-        Dim txt = t.Replace(";", ",").Replace(vbCrLf, "\n").Replace(vbLf, "\n")
+        ' CsvZeile stores a ";" as ",". Line breaks are stored as a literal \n, which loading
+        ' turns back into CrLf.
+        Dim txt = t.Replace(vbCrLf, "\n").Replace(vbLf, "\n")
         ' The default of 100 is written as an empty field, which loads back as 100.
         Dim es = If(p.FontScaleText = 100, "", p.FontScaleText.ToString())
         Dim ess = If(p.FontScaleStatus = 100, "", p.FontScaleStatus.ToString())

@@ -282,7 +282,6 @@ Public Class dlgPanelBearbeiten
         If txtText.Text.Contains(";") OrElse txtIssi.Text.Contains(";") OrElse cmbLink.Text.Contains(";") Then
             MessageBox.Show("ISSI, Text und Link dürfen kein ';' enthalten - das würde die CSV-Struktur zerstören.", "Ungültiger Text", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             ' DialogResult stays None, which keeps the dialog open, so the input can be corrected.
-            Me.DialogResult = DialogResult.None
             Return
         End If
         _panel.ISSI = txtIssi.Text.Trim()

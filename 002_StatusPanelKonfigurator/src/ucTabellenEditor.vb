@@ -2,7 +2,7 @@
 ''' Gemeinsame Grundlage der Tabellenseiten Tabs, Panels und StatusTexte:
 ''' eine Tabellenzeile je Eintrag einer Liste des Modells. Neue Eintraege
 ''' entstehen in der leeren letzten Zeile, markierte Zeilen loescht "Entf".
-''' Farben stehen wie in der CSV als #RRGGBB in der Zelle, leer = keine.
+''' Farben stehen wie in der CSV als #RRGGBB bzw. #AARRGGBB in der Zelle, leer = keine.
 ''' </summary>
 Partial Public MustInherit Class ucTabellenEditor(Of T As {Class, New})
     Implements IEditor
