@@ -93,7 +93,7 @@ Public Class KonfigModell
     End Sub
 
     ''' <summary>
-    ''' Validierung laut Spec Abschnitt 10. Liefert eine Liste merkbarer Probleme.
+    ''' Validierung. Liefert eine Liste merkbarer Probleme.
     ''' Harte Verstoesse sind mit "FEHLER:", blockieren aber nicht das Laden.
     ''' </summary>
     Public Function Validate() As List(Of String)
