@@ -133,7 +133,7 @@ Public Module CsvIO
                 Dim v = f(i).Trim()
                 ' Only all-digit values of at least two characters are kept, up to 25 of them. The
                 ' empty field left by a trailing ";" is ignored.
-                If v.Length > 1 AndAlso v.All(Function(c) Char.IsDigit(c)) AndAlso p.ZusatzIssis.Count < 25 Then p.ZusatzIssis.Add(v)
+                If v.Length > 1 AndAlso v.All(Function(c) Char.IsDigit(c)) AndAlso p.ZusatzIssis.Count < SpPanel.MaxZusatzIssis Then p.ZusatzIssis.Add(v)
             Next
             m.Panels.Add(p)
         Next

@@ -359,8 +359,8 @@ Public Class KonfigModell
                     m.Add($"WARNUNG: Panel '{Bez(p)}' ({pos}): ISSI '{p.ISSI}' in keiner Stammdatenliste gefunden - wird als Textfeld dargestellt.")
                 End If
             End If
-            If p.ZusatzIssis.Count > 25 Then
-                m.Add($"WARNUNG: Panel '{Bez(p)}' ({pos}): mehr als {25} Zusatz-ISSIs - die überzähligen werden ignoriert.")
+            If p.ZusatzIssis.Count > SpPanel.MaxZusatzIssis Then
+                m.Add($"WARNUNG: Panel '{Bez(p)}' ({pos}): mehr als {SpPanel.MaxZusatzIssis} Zusatz-ISSIs - die überzähligen werden ignoriert.")
             End If
             For Each zi In p.ZusatzIssis
                 ' Digits only, at least two of them. An empty entry passes the digit test but

@@ -235,8 +235,8 @@ Public Class dlgPanelBearbeiten
 
     Private Sub ZusatzHinzufuegen(sender As Object, e As EventArgs)
         ' At most 25 additional ISSIs; this check runs before the picker opens.
-        If lstZusatz.Items.Count >= 25 Then
-            MessageBox.Show($"Es sind maximal {25} Zusatz-ISSIs möglich.", "Hinweis", MessageBoxButtons.OK, MessageBoxIcon.Information)
+        If lstZusatz.Items.Count >= SpPanel.MaxZusatzIssis Then
+            MessageBox.Show($"Es sind maximal {SpPanel.MaxZusatzIssis} Zusatz-ISSIs möglich.", "Hinweis", MessageBoxButtons.OK, MessageBoxIcon.Information)
             Return
         End If
         Using dlg As New dlgIssiPicker(_model, "")
