@@ -9,13 +9,13 @@ Public Class KonfigModell
     Public Const DefaultStatusHex As String = "8004"
 
     Public Property StatusTexte As New List(Of StatusText)
-    ''' <summary>Quelle: ISSI-Umsetzung.csv (ISSI -> Name, Typ).</summary>
+    ''' <summary>Quelle: ISSI.csv (ISSI -> Klartext, OPTA, Bemerkung, Status, Zeit).</summary>
     Public Property IssiMap As New Dictionary(Of String, IssiInfo)(StringComparer.OrdinalIgnoreCase)
-    ''' <summary>Quelle: ISSI.csv (ISSI -> Name, Datum, TA-Status).</summary>
+    ''' <summary>Quelle: CallOut/TME_ISSI.csv (ISSI -> Name kurz/lang, TA-Status).</summary>
     Public Property TmeMap As New Dictionary(Of String, TmeInfo)(StringComparer.OrdinalIgnoreCase)
-    ''' <summary>Quelle: ISSI_Sirene.csv (ISSI -> Name).</summary>
+    ''' <summary>Quelle: Sirenen/TSE_ISSI.csv (ISSI -> Name, Bemerkung).</summary>
     Public Property TseMap As New Dictionary(Of String, TseInfo)(StringComparer.OrdinalIgnoreCase)
-    ''' <summary>Quelle: TA_Status.csv (Wert -> Text kurz/lang, Farben).</summary>
+    ''' <summary>Quelle: CallOut/TA.csv (Wert -> Klartext, Text kurz, Farben).</summary>
     Public Property TaListe As New List(Of TaStatusDef)
 
     Public Property Folder As String = ""
