@@ -293,10 +293,10 @@ Public Class dlgPanelBearbeiten
         _panel.FontScaleStatus = CInt(numFontStatus.Value)
         _panel.ForeColor = If(chkFore.Checked, btnFore.BackColor, CType(Nothing, Color?))
         _panel.BackColor = If(chkBack.Checked, btnBack.BackColor, CType(Nothing, Color?))
-        Dim spann As String = "C"
-        If cmbAusrichtung.SelectedIndex = 1 Then spann = "L"
-        If cmbAusrichtung.SelectedIndex = 2 Then spann = "R"
-        _panel.SetzeOptionen(spann, CInt(numColSpan.Value), CInt(numRowSpan.Value))
+        Dim ausrichtung As String = "C"
+        If cmbAusrichtung.SelectedIndex = 1 Then ausrichtung = "L"
+        If cmbAusrichtung.SelectedIndex = 2 Then ausrichtung = "R"
+        _panel.SetzeOptionen(ausrichtung, CInt(numColSpan.Value), CInt(numRowSpan.Value))
         ' The list is rebuilt completely, in the order shown in the ListBox.
         _panel.ZusatzIssis.Clear()
         For Each z As Object In lstZusatz.Items

@@ -22,8 +22,8 @@ Partial Public Class ucPanelDesigner
     ' Feste Pixelbasis je Schriftart; mit Panel.Schriftgröße (%) skaliert.
     Private Const BaseNameSize As Single = 10.5F
     Private Const BaseStatusSize As Single = 13.0F
-    Private Const BaseSirenName As Single = 9.5F
-    Private Const BaseSirenStatus As Single = 8.5F
+    Private Const BaseSirenNameSize As Single = 9.5F
+    Private Const BaseSirenStatusSize As Single = 8.5F
 
     Private _model As KonfigModell
 
@@ -214,8 +214,8 @@ Partial Public Class ucPanelDesigner
         LeereControls(splMain.Panel2)
         ' Panel2 is emptied even when no model is set, so stale panels never stay visible.
         If _model Is Nothing Then Return
-        Dim x As SpTab = _model.TabByNummer("0")
-        If x Is Nothing Then
+        Dim schnellTab As SpTab = _model.TabByNummer("0")
+        If schnellTab Is Nothing Then
             ' Without a tab "0" the quick-selection area is hidden entirely.
             splMain.Panel2Collapsed = True
             Return
@@ -225,7 +225,7 @@ Partial Public Class ucPanelDesigner
         '  u = unten: horizontaler Splitter, aktuelle Seite oben
         '  r = rechts: vertikaler Splitter, aktuelle Seite links
         '  h/v = Schnellauswahlbereich wird verborgen
-        Select Case x.Position()
+        Select Case schnellTab.Position()
             Case "r"c
                 splMain.Orientation = Orientation.Vertical
                 splMain.Panel2Collapsed = False
@@ -236,8 +236,8 @@ Partial Public Class ucPanelDesigner
                 splMain.Orientation = Orientation.Horizontal
                 splMain.Panel2Collapsed = False
         End Select
-        splMain.Panel2.BackColor = HtmlColor.Effective(x.BackColor, Color.Black)
-        splMain.Panel2.Controls.Add(BuildRaster(x))
+        splMain.Panel2.BackColor = HtmlColor.Effective(schnellTab.BackColor, Color.Black)
+        splMain.Panel2.Controls.Add(BuildRaster(schnellTab))
     End Sub
 
     Private Shared Sub LeereControls(c As Control)
@@ -348,8 +348,8 @@ Partial Public Class ucPanelDesigner
                 VerdrahteZelle(lblStat)
 
             Case PanelArt.Sirene
-                Dim sf As New Drawing.Font("Arial", SchriftGroesse(BaseSirenName, p.FontScaleText), FontStyle.Bold)
-                Dim ss As New Drawing.Font("Arial", SchriftGroesse(BaseSirenStatus, p.FontScaleStatus), FontStyle.Regular)
+                Dim sf As New Drawing.Font("Arial", SchriftGroesse(BaseSirenNameSize, p.FontScaleText), FontStyle.Bold)
+                Dim ss As New Drawing.Font("Arial", SchriftGroesse(BaseSirenStatusSize, p.FontScaleStatus), FontStyle.Regular)
                 AddHandler body.Disposed, Sub() sf.Dispose()
                 AddHandler body.Disposed, Sub() ss.Dispose()
                 Dim mitte As New Panel With {.Dock = DockStyle.Fill, .BackColor = pa.FeldBack}
