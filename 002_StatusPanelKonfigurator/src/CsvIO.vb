@@ -85,8 +85,7 @@ Public Module CsvIO
     End Function
 
     Private Sub LoadTabs(m As KonfigModell, path As String)
-        Dim zeilen = ReadLines(path)
-        For Each l In zeilen
+        For Each l In ReadLines(path)
             If Not IstDatenzeile(l) Then Continue For
             Dim f = l.Split(";"c)
             If f.Length < 4 Then Continue For
@@ -105,8 +104,7 @@ Public Module CsvIO
     End Sub
 
     Private Sub LoadPanels(m As KonfigModell, path As String)
-        Dim zeilen = ReadLines(path)
-        For Each l In zeilen
+        For Each l In ReadLines(path)
             If Not IstDatenzeile(l) Then Continue For
             Dim f = l.Split(";"c)
             If f.Length < 7 Then Continue For
@@ -140,8 +138,7 @@ Public Module CsvIO
     End Sub
 
     Private Sub LoadStatusTexte(m As KonfigModell, path As String)
-        Dim zeilen = ReadLines(path)
-        For Each l In zeilen
+        For Each l In ReadLines(path)
             If l Is Nothing OrElse l.Length <= 3 OrElse Not l.Contains(";") Then Continue For
             Dim f = l.Split(";"c)
             ' The header row and lines starting with "#" fail this check, because they are not
@@ -149,7 +146,6 @@ Public Module CsvIO
             If Not IsHexString(Fld(f, 0)) Then Continue For
 
             Dim permField As Boolean = False
-            Dim klarStartIdx As Integer
             Dim fields As String()
 
             Dim p1 = Fld(f, 1).Trim()
@@ -159,22 +155,19 @@ Public Module CsvIO
             If p1 = "0" OrElse p1 = "1" OrElse p1 = "" Then
                 permField = (p1 = "1")
                 fields = {Fld(f, 0)}.Concat(f.Skip(2)).ToArray()
-                klarStartIdx = 1
             Else
                 ' Permanent-Spalte fehlt -> aktuelles Spaltenbild
                 fields = f
-                klarStartIdx = 1
                 Dim hx = NormHex(Fld(f, 0))
                 permField = {"8003", "8004", "8005", "8006", "8008", "8009", "800A"}.Contains(hx)
             End If
 
-            m.StatusTexte.Add(New StatusText With {.Hex = NormHex(Fld(fields, 0)), .Permanent = permField, .Klartext = Fld(fields, klarStartIdx).Trim(), .FmsKuerzel = Fld(fields, 2).Trim(), .Antworttext = Fld(fields, 3).Trim(), .AntwortPID = Fld(fields, 4).Trim(), .BackColor = HtmlColor.Parse(Fld(fields, 5).Trim()), .ForeColor = HtmlColor.Parse(Fld(fields, 6).Trim()), .SdsText = Fld(fields, 7).Trim(), .LipAbfrage = Fld(fields, 8).Trim(), .AudioDatei = Fld(fields, 9).Trim()})
+            m.StatusTexte.Add(New StatusText With {.Hex = NormHex(Fld(fields, 0)), .Permanent = permField, .Klartext = Fld(fields, 1).Trim(), .FmsKuerzel = Fld(fields, 2).Trim(), .Antworttext = Fld(fields, 3).Trim(), .AntwortPID = Fld(fields, 4).Trim(), .BackColor = HtmlColor.Parse(Fld(fields, 5).Trim()), .ForeColor = HtmlColor.Parse(Fld(fields, 6).Trim()), .SdsText = Fld(fields, 7).Trim(), .LipAbfrage = Fld(fields, 8).Trim(), .AudioDatei = Fld(fields, 9).Trim()})
         Next
     End Sub
 
     Private Sub LoadIssis(m As KonfigModell, path As String)
-        Dim zeilen = ReadLines(path)
-        For Each l In zeilen
+        For Each l In ReadLines(path)
             If l Is Nothing OrElse Not l.Contains(";") OrElse l.StartsWith("#") Then Continue For
             Dim f = l.Split(";"c)
             Dim roh = Fld(f, 0).Trim()
@@ -195,8 +188,7 @@ Public Module CsvIO
     End Sub
 
     Private Sub LoadTme(m As KonfigModell, path As String)
-        Dim zeilen = ReadLines(path)
-        For Each l In zeilen
+        For Each l In ReadLines(path)
             If l Is Nothing OrElse Not l.Contains(";") OrElse l.StartsWith("#") Then Continue For
             Dim f = l.Split(";"c)
             Dim roh = Fld(f, 0).Trim()
@@ -213,26 +205,23 @@ Public Module CsvIO
 
     Private Sub LoadTa(m As KonfigModell, path As String)
         ' Nr Klartext BackColor(hex) ForeColor(hex) IsDefault SignalliereFMS FMSText_Kurz Audiofile IsSireneAusgeben ISSI …
-        Dim zeilen = ReadLines(path)
-        For Each l In zeilen
+        For Each l In ReadLines(path)
             If Not IstDatenzeile(l) Then Continue For
             Dim f = l.Split(";"c)
             Dim wert As Integer
             ' Rows whose first field is not an integer, such as a header, are skipped.
             If Not Integer.TryParse(Fld(f, 0).Trim(), wert) Then Continue For
-            Dim t As New TaStatusDef With {
+            m.TaListe.Add(New TaStatusDef With {
             .Wert = wert,
             .Klartext = Fld(f, 1).Trim(),
             .BackColor = HtmlColor.Parse(Fld(f, 2).Trim()),
             .ForeColor = HtmlColor.Parse(Fld(f, 3).Trim()),
-            .TextKurz = Fld(f, 6).Trim()}
-            m.TaListe.Add(t)
+            .TextKurz = Fld(f, 6).Trim()})
         Next
     End Sub
 
     Private Sub LoadTse(m As KonfigModell, path As String)
-        Dim zeilen = ReadLines(path)
-        For Each l In zeilen
+        For Each l In ReadLines(path)
             If l Is Nothing OrElse Not l.Contains(";") OrElse l.StartsWith("#") Then Continue For
             Dim f = l.Split(";"c)
             Dim roh = Fld(f, 0).Trim()
@@ -290,23 +279,22 @@ Public Module CsvIO
     End Sub
 
     Private Function PanelZeile(p As SpPanel) As String
-        Dim t = If(p.Text, "")
         ' CsvZeile stores a ";" as ",". Line breaks are stored as a literal \n, which loading
         ' turns back into CrLf.
-        Dim txt = t.Replace(vbCrLf, "\n").Replace(vbLf, "\n")
+        Dim txt = If(p.Text, "").Replace(vbCrLf, "\n").Replace(vbLf, "\n")
         ' The default of 100 is written as an empty field, which loads back as 100.
-        Dim es = If(p.FontScaleText = 100, "", p.FontScaleText.ToString())
-        Dim ess = If(p.FontScaleStatus = 100, "", p.FontScaleStatus.ToString())
+        Dim groesseText = If(p.FontScaleText = 100, "", p.FontScaleText.ToString())
+        Dim groesseStatus = If(p.FontScaleStatus = 100, "", p.FontScaleStatus.ToString())
 
         Dim sb As New StringBuilder()
-        sb.Append(CsvZeile(p.ISSI, txt, p.Tab, p.Zeile.ToString(), p.Spalte.ToString(), p.Link, es, ess, HtmlColor.ToHex(p.ForeColor), HtmlColor.ToHex(p.BackColor), p.Optionen))
+        sb.Append(CsvZeile(p.ISSI, txt, p.Tab, p.Zeile.ToString(), p.Spalte.ToString(), p.Link, groesseText, groesseStatus, HtmlColor.ToHex(p.ForeColor), HtmlColor.ToHex(p.BackColor), p.Optionen))
         ' A panel without extra ISSIs still ends with ";", like the header. With extras the line
         ' has no trailing separator.
         If p.ZusatzIssis.Count = 0 Then
             sb.Append(";")
         Else
-            For Each Issi In p.ZusatzIssis
-                sb.Append(";").Append(Issi)
+            For Each issi In p.ZusatzIssis
+                sb.Append(";").Append(issi)
             Next
         End If
         Return sb.ToString()
