@@ -8,8 +8,8 @@ Public Class SpPanel
     Public Property Link As String = ""
     Public Property FontScaleText As Integer = 100
     Public Property FontScaleStatus As Integer = 100
-    Public Property ForeColor As System.Nullable(Of System.Drawing.Color)
-    Public Property BackColor As System.Nullable(Of System.Drawing.Color)
+    Public Property ForeColor As Color?
+    Public Property BackColor As Color?
     Public Property Optionen As String = ""
     Public Property ZusatzIssis As New List(Of String)
 

@@ -4,7 +4,7 @@ Public Class SpTab
     Public Property Spalten As Integer = 5
     Public Property Zeilen As Integer = 8
     Public Property Name As String = ""
-    Public Property BackColor As System.Nullable(Of System.Drawing.Color)
+    Public Property BackColor As Color?
 
     ''' <summary>
     ''' Buchstabe der Bildschirmposition: erstes Zeichen des Namens (klein).

@@ -23,10 +23,10 @@ Public Class StatusText
     Public Property AntwortPID As String = ""
 
     ''' <summary>Hintergrundfarbe.</summary>
-    Public Property BackColor As System.Nullable(Of System.Drawing.Color)
+    Public Property BackColor As Color?
 
     ''' <summary>Vordergrundfarbe.</summary>
-    Public Property ForeColor As System.Nullable(Of System.Drawing.Color)
+    Public Property ForeColor As Color?
 
     ''' <summary>SDS-Text.</summary>
     Public Property SdsText As String = ""

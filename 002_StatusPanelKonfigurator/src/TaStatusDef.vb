@@ -10,10 +10,10 @@ Public Class TaStatusDef
     Public Property Klartext As String = ""
 
     ''' <summary>Hintergrundfarbe des TA-Status.</summary>
-    Public Property BackColor As System.Nullable(Of System.Drawing.Color)
+    Public Property BackColor As Color?
 
     ''' <summary>Vordergrundfarbe des TA-Status.</summary>
-    Public Property ForeColor As System.Nullable(Of System.Drawing.Color)
+    Public Property ForeColor As Color?
 
     ''' <summary>Kurztext der TA-Status-Definition.</summary>
     Public Property TextKurz As String = ""
